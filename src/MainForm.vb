@@ -67,7 +67,9 @@ Friend NotInheritable Class MainForm
         }
         root.Controls.Add(keyLabel)
 
+#If NET Then
         keyBox.PlaceholderText = "XXXXX-XXXXX-XXXXX-XXXXX-XXXXX"
+#End If
         keyBox.Dock = DockStyle.Top
         keyBox.Margin = New Padding(0, 6, 0, 10)
         root.Controls.Add(keyBox)
