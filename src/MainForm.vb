@@ -74,11 +74,13 @@ Friend NotInheritable Class MainForm
         keyBox.Margin = New Padding(0, 6, 0, 10)
         root.Controls.Add(keyBox)
 
-        Dim keyButtons As New FlowLayoutPanel() With {
+        Dim keyButtons As New TableLayoutPanel() With {
             .Dock = DockStyle.Fill,
-            .FlowDirection = FlowDirection.TopDown,
-            .WrapContents = False
+            .ColumnCount = 1,
+            .RowCount = 2
         }
+        keyButtons.RowStyles.Add(New RowStyle(SizeType.AutoSize))
+        keyButtons.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
         keyButtons.Controls.Add(MakeButton("Install key and activate", AddressOf InstallKey))
 
         outputBox.Multiline = True
