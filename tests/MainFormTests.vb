@@ -8,6 +8,8 @@ Public Class MainFormTests
     Private ReadOnly boxTimer As New Timer() With {.Interval = 100}
     Private ReadOnly messages As New List(Of String)()
     Private ReadOnly statusLabel As Label
+    Private ReadOnly keyBox As TextBox
+    Private ReadOnly outputBox As TextBox
     Private answer As DialogResult = DialogResult.OK
 
     Public Sub New()
@@ -17,6 +19,8 @@ Public Class MainFormTests
         boxTimer.Start()
         form.Show()
         statusLabel = AllControls(form).OfType(Of Label)().Single(Function(label) label.Text = "Activation status has not been checked yet.")
+        keyBox = AllControls(form).OfType(Of TextBox)().Single(Function(box) Not box.Multiline)
+        outputBox = AllControls(form).OfType(Of TextBox)().Single(Function(box) box.Multiline)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -40,23 +44,11 @@ Public Class MainFormTests
         AllControls(form).OfType(Of Button)().Single(Function(b) b.Text = caption).PerformClick()
     End Sub
 
-    Private ReadOnly Property KeyBox As TextBox
-        Get
-            Return AllControls(form).OfType(Of TextBox)().Single(Function(box) Not box.Multiline)
-        End Get
-    End Property
-
-    Private ReadOnly Property OutputText As String
-        Get
-            Return AllControls(form).OfType(Of TextBox)().Single(Function(box) box.Multiline).Text
-        End Get
-    End Property
-
     <Fact>
     Public Sub CheckStatusShowsTheLicensingAnswer()
         Click("Check status")
         Assert.Equal("Windows is not activated: no product key is installed.", statusLabel.Text)
-        Assert.Equal(statusLabel.Text, OutputText.Trim())
+        Assert.Equal(statusLabel.Text, outputBox.Text.Trim())
     End Sub
 
     <Fact>
@@ -74,10 +66,10 @@ Public Class MainFormTests
 
     <Fact>
     Public Sub InstallKeyInstallsTheKeyInCapitalsThenAsksForActivation()
-        KeyBox.Text = " abcde-12345-fghij-67890-klmno "
+        keyBox.Text = " abcde-12345-fghij-67890-klmno "
         answer = DialogResult.Yes
         Click("Install key and activate")
-        Assert.Matches("^Installed product key ABCDE-12345-FGHIJ-67890-KLMNO successfully\.\n\n\s*Error: activation was refused: the installed product key ends in KLMNO\.\s*$", OutputText)
+        Assert.Matches("^Installed product key ABCDE-12345-FGHIJ-67890-KLMNO successfully\.\n\n\s*Error: activation was refused: the installed product key ends in KLMNO\.\s*$", outputBox.Text)
         Assert.StartsWith("Activation request finished.", statusLabel.Text)
         Click("Check status")
         Assert.Equal("Windows is not activated: the installed product key ends in KLMNO.", statusLabel.Text)
@@ -87,11 +79,11 @@ Public Class MainFormTests
     <InlineData("", DialogResult.OK, "Enter a product key in the format XXXXX-XXXXX-XXXXX-XXXXX-XXXXX.")>
     <InlineData("ABCDE-12345-FGHIJ-67890-KLMNO", DialogResult.No, "This will install the product key you entered")>
     Public Sub InstallKeyRunsNothingWithoutAWellFormedConfirmedKey(key As String, reply As DialogResult, message As String)
-        KeyBox.Text = key
+        keyBox.Text = key
         answer = reply
         Click("Install key and activate")
         Assert.StartsWith(message, Assert.Single(messages))
-        Assert.Equal("", OutputText)
+        Assert.Equal("", outputBox.Text)
         ' The licensing stand-in makes its state folder at every call.
         Assert.False(Directory.Exists(state))
     End Sub
