@@ -49,6 +49,8 @@ Public Class MainFormTests
         Click("Check status")
         Assert.Equal("Windows is not activated: no product key is installed.", statusLabel.Text)
         Assert.Equal(statusLabel.Text, outputBox.Text.Trim())
+        ' The output box fills the height that the rows above and the legal note leave.
+        Assert.Equal(outputBox.Parent.ClientSize.Height, outputBox.Bottom)
     End Sub
 
     <Fact>
